@@ -96,6 +96,7 @@ Public Class CloudInterface
         frm.ShowDialog()
         Dim result As System.Windows.Forms.DialogResult = frm.DialogResult
         If result <> System.Windows.Forms.DialogResult.OK Then Return False
+        Zmienne.ReInit()
         Init()
         Return isAuthorised()
     End Function
@@ -217,10 +218,10 @@ Public Class CloudInterface
     ''' Returns -1 while a background job is running.
     ''' </summary>
     Public Function RestoreDatabaseAsync(ByVal companyDatabaseName As String, ByVal databaseType As eDatabaseType, ByVal filePathName As String) As Integer
+        If _asyncJob <> eAsyncJob.eNotSet Then Return -1
         _companyDatabaseName = companyDatabaseName
         _databaseType = databaseType
         _filePathName = filePathName
-        If _asyncJob <> eAsyncJob.eNotSet Then Return -1
 
         If IsNothing(_backgroundWorker) Then
             _backgroundWorker = New System.ComponentModel.BackgroundWorker
