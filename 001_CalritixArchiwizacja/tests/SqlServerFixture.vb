@@ -58,7 +58,7 @@ Public Class SqlServerFixture
     End Function
 
     Public Function Query(ByVal database As String, ByVal sql As String) As DataTable
-        Return ADONET.GetQuery(ADONET.BuildConnection(Server, database, True, Login, Password), sql)
+        Return ADONET.GetQuery(ADONET.BuildConnection(Server, database, True, Login, Password), sql, True)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
