@@ -10,19 +10,19 @@ Friend Class ADONET
         If Server = "" Then Server = "localhost"
         ' False selects Windows integrated security; True builds a SQL Server login from User and
         ' Pwd.
+        ' The builder quotes each value, so a semicolon or an equals sign stays inside it.
+        Dim builder As New SqlConnectionStringBuilder
+        builder.DataSource = Server
+        builder.InitialCatalog = DatabaseName
         If Auth = False Then
-            retVal = "data source=" & Server & _
-                     ";integrated security=SSPI" & _
-                     ";initial catalog=" & DatabaseName & _
-                     ";persist security info=False" & _
-                     ";"
+            builder.IntegratedSecurity = True
+            builder.PersistSecurityInfo = False
         Else
-            retVal = "data source=" & Server & _
-                     ";password=" & Pwd & _
-                     ";initial catalog=" & DatabaseName & _
-                     ";persist security info=True" & _
-                     ";user id=" & User
+            builder.Password = Pwd
+            builder.PersistSecurityInfo = True
+            builder.UserID = User
         End If
+        retVal = builder.ConnectionString
         Return retVal
     End Function
 

@@ -95,6 +95,7 @@ Public Class CloudInterface
         Dim frm As New CalritixLib.frmSqlServer()
         frm.ShowDialog()
         Dim result As System.Windows.Forms.DialogResult = frm.DialogResult
+        frm.Dispose()
         If result <> System.Windows.Forms.DialogResult.OK Then Return False
         Zmienne.ReInit()
         Init()
@@ -269,10 +270,11 @@ Public Class CloudInterface
 
     ''' <summary>
     ''' BackgroundWorker raises this on the starting thread when that thread has a
-    ''' synchronization context, such as a Windows Forms UI thread.
+    ''' synchronization context, such as a Windows Forms UI thread. A job that threw reports -2,
+    ''' the query execute error, since reading its Result would rethrow.
     ''' </summary>
     Private Sub _backgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles _backgroundWorker.RunWorkerCompleted
-        Dim rc As Integer = CInt(e.Result)
+        Dim rc As Integer = If(IsNothing(e.Error), CInt(e.Result), -2)
 
         Select Case _asyncJob
             Case eAsyncJob.eBackup

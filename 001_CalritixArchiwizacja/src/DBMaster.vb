@@ -37,8 +37,8 @@ Class DBMaster
 
         Dim sSql As String = "RESTORE DATABASE [" & Replace(databaseName, "]", "]]") & "] FROM DISK = '" & Replace(filePathName, "'", "''") & "'"
         ' REPLACE lets the restore overwrite an existing database of that name, even one
-        ' created from a different backup.
-        sSql &= " WITH REPLACE"
+        ' created from a different backup; MOVE puts the backup's files where that database's are.
+        sSql &= " WITH REPLACE" & getWithMoveForRestore(databaseName, filePathName)
         rc = ADONET.ExecuteQuery(ConnectionString, sSql)
 
         Return rc
@@ -92,10 +92,13 @@ Class DBMaster
             Dim sType As String = ADONET.CorrectNull(row("Type"), "").Trim()
             Dim sLogicalName As String = ADONET.CorrectNull(row("LogicalName"), "").Trim()
             sType = sType.Trim().ToLower()
+            ' MOVE names the backup's logical file, which may differ from the target's.
             If sType = "d" Then
+                mdfFrom = sLogicalName
                 mdfFromBak = ADONET.CorrectNull(row("PhysicalName"), "").Trim
             Else
                 If sType = "l" Then
+                    ldfFrom = sLogicalName
                     ldfFromBak = ADONET.CorrectNull(row("PhysicalName"), "").Trim
                 End If
             End If

@@ -12,8 +12,8 @@ Public Class CloudInterfaceTests
         Return Path.Combine(_server.DataFolder, Guid.NewGuid().ToString("N") & ".bak")
     End Function
 
-    Private Function Documents() As String()
-        Return _server.Query("ALFA_KPIR", "select numer from dokumenty order by numer").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray()
+    Private Function Documents(Optional ByVal database As String = "ALFA_KPIR") As String()
+        Return _server.Query(database, "select numer from dokumenty order by numer").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray()
     End Function
 
     ''' <summary>
@@ -93,6 +93,10 @@ Public Class CloudInterfaceTests
         Assert.Equal(0, cloud.RestoreDatabase("ALFA", CloudInterface.eDatabaseType.eKsiega, file))
 
         Assert.Equal(before, Documents())
+        ' The backup's file is ALFA_KPIR's, so restoring it into BETA's database moves it to BETA_MAG's file.
+        Assert.Equal(0, cloud.RestoreDatabase("BETA", CloudInterface.eDatabaseType.eMagazyn, file))
+        Assert.Equal(before, Documents("BETA_MAG"))
+        Assert.Equal(before, Documents())
     End Sub
 
     <Fact>
@@ -130,6 +134,14 @@ Public Class CloudInterfaceTests
                 completed.Set()
             End Sub
         Assert.True(cloud.enableBackupEvents())
+
+        ' A job that fails to connect still completes, and the next job is taken.
+        Zmienne.Password = "wrong"
+        Assert.Equal(0, cloud.BackupDatabaseAsync("ALFA", CloudInterface.eDatabaseType.eKsiega, file))
+        Assert.True(completed.WaitOne(30000))
+        Assert.Equal(-2, result)
+        Zmienne.ReInit()
+        completed.Reset()
 
         Assert.Equal(0, cloud.BackupDatabaseAsync("ALFA", CloudInterface.eDatabaseType.eKsiega, file))
         Assert.Equal(-1, cloud.RestoreDatabaseAsync("BETA", CloudInterface.eDatabaseType.eMagazyn, otherFile))

@@ -53,13 +53,24 @@ sealed partial class Databases
         return connection;
     }
 
-    /// <summary>Fills master's temporary sysdatabases table with one row for each database file.</summary>
+    /// <summary>
+    /// Fills master's temporary sysdatabases table and sys.master_files (in an in-memory schema
+    /// sys) with one row for each database file, which is its data file of the same logical name.
+    /// </summary>
     public void FillSysDatabases(SqliteConnection master)
     {
         using var command = master.CreateCommand();
-        command.CommandText = "CREATE TEMP TABLE IF NOT EXISTS sysdatabases (name TEXT, dbid INTEGER, filename TEXT); DELETE FROM temp.sysdatabases;";
+        command.CommandText = "SELECT count(*) FROM pragma_database_list WHERE name = 'sys'";
+        if ((long)command.ExecuteScalar()! == 0)
+        {
+            command.CommandText = "ATTACH DATABASE ':memory:' AS sys";
+            command.ExecuteNonQuery();
+        }
+        command.CommandText = "CREATE TEMP TABLE IF NOT EXISTS sysdatabases (name TEXT, dbid INTEGER, filename TEXT); DELETE FROM temp.sysdatabases;" +
+            "CREATE TABLE IF NOT EXISTS sys.master_files (database_id INTEGER, name TEXT, physical_name TEXT, type INTEGER); DELETE FROM sys.master_files;";
         command.ExecuteNonQuery();
-        command.CommandText = "INSERT INTO temp.sysdatabases (name, dbid, filename) VALUES ($name, $dbid, $filename)";
+        command.CommandText = "INSERT INTO temp.sysdatabases (name, dbid, filename) VALUES ($name, $dbid, $filename);" +
+            "INSERT INTO sys.master_files (database_id, name, physical_name, type) VALUES ($dbid, $name, $filename, 0)";
         var dbid = 0;
         foreach (var file in Directory.GetFiles(Folder, "*.db").OrderBy(f => f, StringComparer.Ordinal))
         {
@@ -74,8 +85,14 @@ sealed partial class Databases
     [GeneratedRegex(@"^\s*BACKUP\s+DATABASE\s+\[((?:[^\]]|\]\])+)\]\s+TO\s+DISK\s*=\s*'((?:[^']|'')*)'\s*;?\s*$", RegexOptions.IgnoreCase)]
     private static partial Regex BackupStatement();
 
-    [GeneratedRegex(@"^\s*RESTORE\s+DATABASE\s+\[((?:[^\]]|\]\])+)\]\s+FROM\s+DISK\s*=\s*'((?:[^']|'')*)'(\s+WITH\s+REPLACE)?\s*;?\s*$", RegexOptions.IgnoreCase)]
+    [GeneratedRegex(@"^\s*RESTORE\s+DATABASE\s+\[((?:[^\]]|\]\])+)\]\s+FROM\s+DISK\s*=\s*'((?:[^']|'')*)'(?:\s+WITH\s+REPLACE(?:\s*,\s*MOVE\s+'((?:[^']|'')*)'\s+TO\s+'((?:[^']|'')*)')*)?\s*;?\s*$", RegexOptions.IgnoreCase)]
     private static partial Regex RestoreStatement();
+
+    [GeneratedRegex(@"^\s*RESTORE\s+FILELISTONLY\s+FROM\s+DISK\s*=\s*'((?:[^']|'')*)'\s*;?\s*$", RegexOptions.IgnoreCase)]
+    private static partial Regex FileListStatement();
+
+    /// <summary>The files of a backup, as RESTORE FILELISTONLY lists them; Type D is a data file.</summary>
+    public const string FileListQuery = "SELECT LogicalName, PhysicalName, Type FROM backup_files";
 
     /// <summary>Carries out a BACKUP or RESTORE statement; false when the batch is neither.</summary>
     public bool TryBackupOrRestore(string sql)
@@ -88,8 +105,17 @@ sealed partial class Databases
         }
         match = RestoreStatement().Match(sql);
         if (!match.Success) return false;
-        Restore(match.Groups[1].Value.Replace("]]", "]"), match.Groups[2].Value.Replace("''", "'"));
+        var moves = match.Groups[3].Captures.Zip(match.Groups[4].Captures)
+            .ToDictionary(m => m.First.Value.Replace("''", "'"), m => m.Second.Value.Replace("''", "'"), StringComparer.OrdinalIgnoreCase);
+        Restore(match.Groups[1].Value.Replace("]]", "]"), match.Groups[2].Value.Replace("''", "'"), moves);
         return true;
+    }
+
+    /// <summary>The backup file that a RESTORE FILELISTONLY statement reads; null when the batch is another.</summary>
+    public static SqliteConnection? OpenFileList(string sql)
+    {
+        var match = FileListStatement().Match(sql);
+        return match.Success ? OpenBackup(match.Groups[1].Value.Replace("''", "'"), out _, out _) : null;
     }
 
     private void Backup(string name, string path)
@@ -101,6 +127,11 @@ sealed partial class Databases
             File.Delete(path);
             using var destination = Open(path);
             source.BackupDatabase(destination);
+            using var files = destination.CreateCommand();
+            files.CommandText = "CREATE TABLE backup_files (LogicalName TEXT, PhysicalName TEXT, Type TEXT); INSERT INTO backup_files VALUES ($name, $file, 'D')";
+            files.Parameters.AddWithValue("$name", Path.GetFileNameWithoutExtension(file));
+            files.Parameters.AddWithValue("$file", file);
+            files.ExecuteNonQuery();
         }
         catch (Exception e) when (e is IOException or UnauthorizedAccessException or SqliteException)
         {
@@ -108,22 +139,51 @@ sealed partial class Databases
         }
     }
 
-    private void Restore(string name, string path)
+    /// <summary>
+    /// As SQL Server does, the data file goes back to the path it was backed up from unless MOVE
+    /// sends it elsewhere; here that has to be the database's own file in the data folder.
+    /// </summary>
+    private void Restore(string name, string path, Dictionary<string, string> moves)
     {
-        if (!File.Exists(path)) throw new SqlServerError(3201, $"Cannot open backup device '{path}'. The file does not exist.");
+        using var source = OpenBackup(path, out var logicalName, out var physicalName);
+        var unknown = moves.Keys.FirstOrDefault(move => !move.Equals(logicalName, StringComparison.OrdinalIgnoreCase));
+        if (unknown != null)
+            throw new SqlServerError(3234, $"Logical file '{unknown}' is not part of database '{name}'. Use RESTORE FILELISTONLY to list the logical file names.");
+        var file = FileOf(name) ?? Path.Combine(Folder, name + ".db");
+        var target = moves.GetValueOrDefault(logicalName, physicalName);
+        if (!string.Equals(Path.GetFullPath(target), file, StringComparison.OrdinalIgnoreCase))
+            throw new SqlServerError(3156, $"File '{logicalName}' cannot be restored to '{target}'. Use WITH MOVE to identify a valid location for the file.");
         try
         {
-            using var source = Open(path, SqliteOpenMode.ReadOnly);
-            using (var check = source.CreateCommand())
-            {
-                check.CommandText = "PRAGMA quick_check";
-                check.ExecuteScalar();
-            }
-            using var destination = Open(FileOf(name) ?? Path.Combine(Folder, name + ".db"));
+            using var destination = Open(file);
             source.BackupDatabase(destination);
+            using var files = destination.CreateCommand();
+            files.CommandText = "DROP TABLE backup_files";
+            files.ExecuteNonQuery();
         }
         catch (SqliteException e)
         {
+            throw new SqlServerError(3241, $"The media family on device '{path}' is incorrectly formed. {e.Message}");
+        }
+    }
+
+    /// <summary>Opens a backup file read-only, with the logical name and path of its data file.</summary>
+    private static SqliteConnection OpenBackup(string path, out string logicalName, out string physicalName)
+    {
+        if (!File.Exists(path)) throw new SqlServerError(3201, $"Cannot open backup device '{path}'. The file does not exist.");
+        var backup = Open(path, SqliteOpenMode.ReadOnly);
+        try
+        {
+            using var files = backup.CreateCommand();
+            files.CommandText = FileListQuery;
+            using var reader = files.ExecuteReader();
+            reader.Read();
+            (logicalName, physicalName) = (reader.GetString(0), reader.GetString(1));
+            return backup;
+        }
+        catch (SqliteException e)
+        {
+            backup.Dispose();
             throw new SqlServerError(3241, $"The media family on device '{path}' is incorrectly formed. {e.Message}");
         }
     }

@@ -168,7 +168,10 @@ sealed class TdsSession(TcpClient client, Databases databases, string login, str
         reply.Done(0, 0, 0);
     }
 
-    /// <summary>BACKUP and RESTORE are carried out here; any other batch runs in SQLite.</summary>
+    /// <summary>
+    /// BACKUP and RESTORE are carried out here, RESTORE FILELISTONLY reads the backup file; any
+    /// other batch runs in SQLite.
+    /// </summary>
     private void WriteBatch(TokenWriter reply, byte[] payload)
     {
         var headersLength = BinaryPrimitives.ReadInt32LittleEndian(payload);
@@ -181,9 +184,10 @@ sealed class TdsSession(TcpClient client, Databases databases, string login, str
                 reply.Done(0, 0, 0);
                 return;
             }
-            if (_isMaster) databases.FillSysDatabases(_database);
-            using var command = _database.CreateCommand();
-            command.CommandText = sql;
+            using var fileList = Databases.OpenFileList(sql);
+            if (fileList == null && _isMaster) databases.FillSysDatabases(_database);
+            using var command = (fileList ?? _database).CreateCommand();
+            command.CommandText = fileList == null ? sql : Databases.FileListQuery;
             using var reader = command.ExecuteReader();
             do
             {
