@@ -136,11 +136,12 @@ namespace TrayNotificationApplication
                 var arg = applicationStatus?.RunArg;
                 // "-0" marks a module entry and is launched with no argument.
                 if (arg == "-0") arg = "";
-                // Any failure to start the program is swallowed so the popup still closes below.
+                // A failure to start the program is reported, and the popup still closes below.
                 System.Diagnostics.Process.Start(ClientConfiguration.DesktopProgramsSettings.ProgramNames[applicationStatus.ApplicationName], arg);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                MessageBox.Show("Nie można uruchomić programu: " + ex.Message, "Błąd", MessageBoxButton.OK, MessageBoxImage.Error);
             }
 
             // Runs whether or not the launch succeeded.

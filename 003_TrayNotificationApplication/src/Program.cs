@@ -83,6 +83,7 @@ namespace TrayNotificationApplication
                 return;
             _notifyIcon.ContextMenu = null;
             _notifyIcon.CloseBalloon();
+            _notifyIcon.Dispose();
             CurrentLogger.Debug("Application.Exit...");
             Application.Exit();
         }

@@ -1,6 +1,7 @@
 // Stand-in for the WPF taskbar icon of the package Hardcodet.NotifyIcon.Wpf, which NuGet does not
 // serve here. It keeps only what 003 uses: the icon, the inherited context menu and visibility,
-// and a custom balloon shown in a WPF Popup with its showing and closing events and close timer.
+// a custom balloon shown in a WPF Popup with its showing and closing events and close timer, and
+// Dispose.
 // It puts no icon into the Windows notification area, which is the host's.
 using System;
 using System.Drawing;
@@ -13,7 +14,7 @@ using System.Windows.Threading;
 
 namespace Hardcodet.Wpf.TaskbarNotification
 {
-    public class TaskbarIcon : FrameworkElement
+    public class TaskbarIcon : FrameworkElement, IDisposable
     {
         public static readonly RoutedEvent BalloonShowingEvent = EventManager.RegisterRoutedEvent(
             "BalloonShowing", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(TaskbarIcon));
@@ -80,6 +81,15 @@ namespace Hardcodet.Wpf.TaskbarNotification
             _balloon.Child.RaiseEvent(closing);
             if (!closing.Handled) _balloon.IsOpen = false;
             _balloon = null;
+        }
+
+        /// <summary>
+        /// Closes the balloon and frees the icon.
+        /// </summary>
+        public void Dispose()
+        {
+            CloseBalloon();
+            Icon?.Dispose();
         }
 
         /// <summary>
