@@ -2,9 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Windows.Forms
 
 Friend Class ADONET
-    ' ctor
     Public Shared Function BuildConnection(ByVal Server As String, ByVal DatabaseName As String, ByVal Auth As Boolean, ByVal User As String, ByVal Pwd As String) As String
-        Dim retVal As String = ""
         ' In VB a Nothing string also equals "", so a missing server name also falls back to
         ' localhost.
         If Server = "" Then Server = "localhost"
@@ -22,8 +20,7 @@ Friend Class ADONET
             builder.PersistSecurityInfo = True
             builder.UserID = User
         End If
-        retVal = builder.ConnectionString
-        Return retVal
+        Return builder.ConnectionString
     End Function
 
     ' operacje na bazie - zwracaja: >=0  = records affected by query (Insert, Update, Delete)

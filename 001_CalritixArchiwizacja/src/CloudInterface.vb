@@ -77,13 +77,11 @@ Public Class CloudInterface
     ''' </summary>
     Private Sub Init()
         Zmienne.Init()
-        _firmyLogic = Nothing
         _firmyLogic = New FirmyLogic()
     End Sub
 
     Public Function getServerSettings() As String
-        Dim setting As String = Zmienne.DBServerName
-        Return setting
+        Return Zmienne.DBServerName
     End Function
 
     ''' <summary>
@@ -122,8 +120,8 @@ Public Class CloudInterface
     Public Function BackupDatabase(ByVal companyDatabaseName As String, ByVal databaseType As eDatabaseType, ByVal filePathName As String) As Integer
         Dim rc As Integer = 0
         _backupProgress.JobStart()
-        Dim pathName As String = _firmyLogic.getDbName(companyDatabaseName, databaseType)
-        If pathName = "" Then
+        Dim databaseName As String = _firmyLogic.getDbName(companyDatabaseName, databaseType)
+        If databaseName = "" Then
             rc = -3
             _backupProgress.JobEnd(rc)
             Return rc
@@ -132,7 +130,7 @@ Public Class CloudInterface
         Dim dbmaster As New DBMaster()
 
         _backupProgress.TimerStart("Wykonywanie kopii...")
-        rc = dbmaster.BackupDatabase(pathName, filePathName)
+        rc = dbmaster.BackupDatabase(databaseName, filePathName)
         If rc = -1 Then rc = 0 ' bez kopii check constraint!!!
         _backupProgress.TimerStop()
         _backupProgress.JobEnd(rc)
@@ -148,8 +146,8 @@ Public Class CloudInterface
     Public Function RestoreDatabase(ByVal companyDatabaseName As String, ByVal databaseType As eDatabaseType, ByVal filePathName As String) As Integer
         Dim rc As Integer = 0
         _restoreProgress.JobStart()
-        Dim pathName As String = _firmyLogic.getDbName(companyDatabaseName, databaseType)
-        If pathName = "" Then
+        Dim databaseName As String = _firmyLogic.getDbName(companyDatabaseName, databaseType)
+        If databaseName = "" Then
             rc = -3
             _restoreProgress.JobEnd(rc)
             Return rc
@@ -158,7 +156,7 @@ Public Class CloudInterface
         Dim dbmaster As New DBMaster()
 
         _restoreProgress.TimerStart("Przywracanie kopii...")
-        rc = dbmaster.RestoreDatabase(pathName, filePathName)
+        rc = dbmaster.RestoreDatabase(databaseName, filePathName)
         If rc = -1 Then rc = 0 ' bez kopii check constraint!!!
 
         _restoreProgress.TimerStop()
@@ -171,7 +169,7 @@ Public Class CloudInterface
     ''' Returns Nothing, not an empty list, when firmy has no rows. rc is always set to 0.
     ''' </summary>
     Public Function GetCompaniesList(ByRef rc As Integer) As List(Of Company)
-        Dim l As New List(Of Company)
+        Dim companies As New List(Of Company)
         rc = 0
         Dim dt As DataTable = _firmyLogic.getFirmyDT
         If ADONET.DTRowCount(dt) < 1 Then Return Nothing
@@ -180,14 +178,14 @@ Public Class CloudInterface
 
             firma.CompanyDatabaseName = ADONET.CorrectNull(row("nazwa"), "")
             firma.CompanyDisplayName = ADONET.CorrectNull(row("opis"), "")
-            firma.hasKadryDatabase = IIf(ADONET.CorrectNull(row("baza_kadry"), "") <> "", True, False)
-            firma.hasKsiegaDatabase = IIf(ADONET.CorrectNull(row("baza_kpir"), "") <> "", True, False)
-            firma.hasMagazynDatabase = IIf(ADONET.CorrectNull(row("baza_magazyn"), "") <> "", True, False)
+            firma.hasKadryDatabase = ADONET.CorrectNull(row("baza_kadry"), "") <> ""
+            firma.hasKsiegaDatabase = ADONET.CorrectNull(row("baza_kpir"), "") <> ""
+            firma.hasMagazynDatabase = ADONET.CorrectNull(row("baza_magazyn"), "") <> ""
             ' Companies without a description are listed under their database name.
             If firma.CompanyDisplayName = "" Then firma.CompanyDisplayName = firma.CompanyDatabaseName
-            l.Add(firma)
+            companies.Add(firma)
         Next
-        Return l
+        Return companies
     End Function
 
 

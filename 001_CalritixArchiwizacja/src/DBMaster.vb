@@ -48,7 +48,7 @@ Class DBMaster
         Dim sSql As String = "select dbid from sysdatabases where name='" & Replace(sBaza, "'", "''") & "'"
 
         Dim row As DataRow = Nothing
-        Dim dt As DataTable = ADONET.GetQuery(connectionString, sSql, False)
+        Dim dt As DataTable = ADONET.GetQuery(ConnectionString, sSql, False)
         Dim dbId As Integer = -1
         If ADONET.DTRowCount(dt) > 0 Then dbId = ADONET.CorrectNull(dt.Rows(0)(0), 0)
         If dbId < 1 Then
@@ -63,18 +63,18 @@ Class DBMaster
 
 
         sSql = "select name,physical_name,type from sys.master_files where database_id=" & dbId.ToString()
-        dt = ADONET.GetQuery(connectionString, sSql, False)
+        dt = ADONET.GetQuery(ConnectionString, sSql, False)
         If ADONET.DTRowCount(dt) < 1 Then
             Return ""
         End If
 
         For Each row In dt.Rows
-            Dim prm As Integer = ADONET.CorrectNull(row("type"), -1)
-            If prm = 0 Then
+            Dim fileType As Integer = ADONET.CorrectNull(row("type"), -1)
+            If fileType = 0 Then
                 mdfFrom = ADONET.CorrectNull(row("name"), "").Trim()
                 mdfTo = ADONET.CorrectNull(row("physical_name"), "").Trim()
             Else
-                If prm = 1 Then
+                If fileType = 1 Then
                     ldfFrom = ADONET.CorrectNull(row("name"), "").Trim()
                     ldfTo = ADONET.CorrectNull(row("physical_name"), "").Trim()
                 End If
@@ -84,7 +84,7 @@ Class DBMaster
         Dim mdfFromBak As String = ""
         Dim ldfFromBak As String = ""
         sSql = "RESTORE FILELISTONLY from disk='" & Replace(sPlik, "'", "''") & "'"
-        dt = ADONET.GetQuery(connectionString, sSql, False)
+        dt = ADONET.GetQuery(ConnectionString, sSql, False)
         If ADONET.DTRowCount(dt) < 1 Then
             Return ""
         End If

@@ -42,11 +42,9 @@ Class TestServerLogic
 
         Dim row As DataRow
         Dim dbname As String
-        Dim filename As String
 
         For Each row In dt.Rows
             dbname = row("name").ToString
-            filename = row("filename").ToString
             If dbname.Trim().ToLower() = bazaCommon Then
                 rc = TestServerResult.ConnectionOKBazaOk
                 Exit For

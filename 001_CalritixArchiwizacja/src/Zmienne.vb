@@ -19,13 +19,13 @@ Module Zmienne
     Public Sub Init()
         If _initialized Then Return
 
-        Dim b As CalritixLib.CalritixRegistry.structSettings
-        b = CalritixLib.CalritixRegistry.GetSettings()
-        DBServerName = b.ServerName
-        CalritixCommonDatabaseName = b.CommonDbName
-        Authorization = b.Authorization
-        Login = b.Login
-        Password = b.Password
+        Dim settings As CalritixLib.CalritixRegistry.structSettings
+        settings = CalritixLib.CalritixRegistry.GetSettings()
+        DBServerName = settings.ServerName
+        CalritixCommonDatabaseName = settings.CommonDbName
+        Authorization = settings.Authorization
+        Login = settings.Login
+        Password = settings.Password
 
         _initialized = True
     End Sub

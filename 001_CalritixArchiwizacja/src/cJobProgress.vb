@@ -4,7 +4,7 @@ Friend Class cBackupProgress
     Inherits cJobProgress
 
     Sub New()
-        MyClass._jobType = "Backup"
+        _jobType = "Backup"
     End Sub
     Protected Overrides Sub UpdateProgress()
 
@@ -30,7 +30,7 @@ Friend Class cRestoreProgress
     Inherits cJobProgress
 
     Sub New()
-        MyClass._jobType = "Restore"
+        _jobType = "Restore"
     End Sub
 
     Public Overrides Property JobDuration As TimeSpan
@@ -97,7 +97,7 @@ Friend MustInherit Class cJobProgress
         If IsNothing(_timer) Then _timer = New Timers.Timer
         _timer.Enabled = False
         _timer.AutoReset = True
-        _timer.Interval = cJobProgress._defaultProgressInterval
+        _timer.Interval = _defaultProgressInterval
         setTimerState(eTimerState.eReportStart)
         _timer.Enabled = True
         ' Blocks until the first tick has reported the start, or 1 second, so the start report
@@ -157,7 +157,7 @@ Friend MustInherit Class cJobProgress
         End SyncLock
 
         ' czekaj na event z timera max 1 sek.
-        Dim bRc As Boolean = _manResetEvent.WaitOne(1000, True)
+        _manResetEvent.WaitOne(1000, True)
 
         SyncLock _timerLock
             _timerWaitFlag = False
