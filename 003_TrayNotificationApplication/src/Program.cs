@@ -100,10 +100,10 @@ namespace TrayNotificationApplication
             }
 
             CurrentLogger.Debug($"CheckApplicationStatus: {applicationName}, {version}, {ClientConfiguration.DesktopProgramsSettings.CalritixPath}, {ClientConfiguration.DesktopProgramsSettings.CloudArchiverTempPath}");
-            var lm = new LicenseManager(applicationName, version, ClientConfiguration.DesktopProgramsSettings.CalritixPath, ClientConfiguration.DesktopProgramsSettings.CloudArchiverTempPath);
+            var licenseManager = new LicenseManager(applicationName, version, ClientConfiguration.DesktopProgramsSettings.CalritixPath, ClientConfiguration.DesktopProgramsSettings.CloudArchiverTempPath);
             Dictionary<string, string> valuesDict = null;
-            var dialogShowed = lm.ShouldShowTrayPopup(daysFull, daysDemo, daysEa, ref valuesDict);
-            CurrentLogger.Debug($"ShouldShowTrayPopup: {dialogShowed}");
+            var shouldShowPopup = licenseManager.ShouldShowTrayPopup(daysFull, daysDemo, daysEa, ref valuesDict);
+            CurrentLogger.Debug($"ShouldShowTrayPopup: {shouldShowPopup}");
             // DefaultIfEmpty keeps Aggregate from throwing on an empty dictionary.
             CurrentLogger.Debug("CloudDict: " + (valuesDict?.DefaultIfEmpty().Select(x => x.Key + "=>" + x.Value).Aggregate((x, y) => x + "," + y)));
 
@@ -131,7 +131,7 @@ namespace TrayNotificationApplication
             
             // The program's own entry needs the popup flag plus both keys, and both values must
             // parse; otherwise nothing is yielded for it.
-            if (valuesDict != null && dialogShowed && valuesDict.ContainsKey("DaysToEnd") && valuesDict.ContainsKey("IsExpired"))
+            if (valuesDict != null && shouldShowPopup && valuesDict.ContainsKey("DaysToEnd") && valuesDict.ContainsKey("IsExpired"))
             {
                 CurrentLogger.Debug($"Inside if");
                 if (int.TryParse(valuesDict["DaysToEnd"], out int daysToEnd)
@@ -161,8 +161,7 @@ namespace TrayNotificationApplication
 
         private static void ShowPopup(List<ApplicationStatus> statuses)
         {
-            var ppp = new TrayNotificationApplication.Popup(statuses);
-            _notifyIcon.ShowCustomBalloon(ppp, PopupAnimation.Slide, null /* default uptime */);
+            _notifyIcon.ShowCustomBalloon(new TrayNotificationApplication.Popup(statuses), PopupAnimation.Slide, null /* default uptime */);
             // Counted after showing so that CloseApplication can tell when the last popup has
             // gone.
             _activePopups++;
