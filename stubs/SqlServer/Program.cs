@@ -53,19 +53,23 @@ sealed partial class Databases
         return connection;
     }
 
+    /// <summary>Opens master with the in-memory schema sys that holds sys.master_files.</summary>
+    public static SqliteConnection OpenMaster(string file)
+    {
+        var master = Open(file, SqliteOpenMode.ReadWrite);
+        using var command = master.CreateCommand();
+        command.CommandText = "ATTACH DATABASE ':memory:' AS sys";
+        command.ExecuteNonQuery();
+        return master;
+    }
+
     /// <summary>
-    /// Fills master's temporary sysdatabases table and sys.master_files (in an in-memory schema
-    /// sys) with one row for each database file, which is its data file of the same logical name.
+    /// Fills master's temporary sysdatabases table and sys.master_files with one row for each
+    /// database file, which is its data file of the same logical name.
     /// </summary>
     public void FillSysDatabases(SqliteConnection master)
     {
         using var command = master.CreateCommand();
-        command.CommandText = "SELECT count(*) FROM pragma_database_list WHERE name = 'sys'";
-        if ((long)command.ExecuteScalar()! == 0)
-        {
-            command.CommandText = "ATTACH DATABASE ':memory:' AS sys";
-            command.ExecuteNonQuery();
-        }
         command.CommandText = "CREATE TEMP TABLE IF NOT EXISTS sysdatabases (name TEXT, dbid INTEGER, filename TEXT); DELETE FROM temp.sysdatabases;" +
             "CREATE TABLE IF NOT EXISTS sys.master_files (database_id INTEGER, name TEXT, physical_name TEXT, type INTEGER); DELETE FROM sys.master_files;";
         command.ExecuteNonQuery();

@@ -135,8 +135,8 @@ sealed class TdsSession(TcpClient client, Databases databases, string login, str
                 throw new SqlServerError(18456, $"Login failed for user '{user}'.", 14);
             var file = databases.FileOf(catalog)
                 ?? throw new SqlServerError(4060, $"Cannot open database \"{catalog}\" requested by the login. The login failed.", 11);
-            _database = Databases.Open(file, SqliteOpenMode.ReadWrite);
             _isMaster = catalog.Equals("master", StringComparison.OrdinalIgnoreCase);
+            _database = _isMaster ? Databases.OpenMaster(file) : Databases.Open(file, SqliteOpenMode.ReadWrite);
         }
         catch (SqlServerError error)
         {
